@@ -207,7 +207,9 @@ namespace PrivaRa.PartnerCommunication
                 DataContractSerializerOperationBehavior dataContractBehavior =
                 op.Behaviors.Find<DataContractSerializerOperationBehavior>()
                     as DataContractSerializerOperationBehavior;
-                dataContractBehavior.MaxItemsInObjectGraph = int.MaxValue;
+                // Mono's operations carry no such behaviour.
+                if (dataContractBehavior != null)
+                    dataContractBehavior.MaxItemsInObjectGraph = int.MaxValue;
             }
         }
     }
