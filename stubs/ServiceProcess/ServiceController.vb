@@ -49,8 +49,9 @@ Public Class ServiceController
     End Sub
 
     Public Sub Start(args As String())
-        File.WriteAllLines(Path.Combine(Folder(), "args"), args)
-        File.WriteAllText(Path.Combine(Folder(), "status"), ServiceControllerStatus.Running.ToString())
+        Dim dir As String = Folder()
+        File.WriteAllLines(Path.Combine(dir, "args"), args)
+        File.WriteAllText(Path.Combine(dir, "status"), ServiceControllerStatus.Running.ToString())
     End Sub
 
     Public Sub [Stop]()
