@@ -42,8 +42,8 @@ namespace IDStoreService
 				Console.WriteLine("usage: IDStoreService.exe <net.tcp uri> <data file> <partner public key file>");
 				return;
 			}
-			Host(args[0], args[1], args[2]);
-			Console.WriteLine("IDStore service at " + args[0].TrimEnd('/') + "/PartnerFieldService; Ctrl+C stops it.");
+			ServiceHost host = Host(args[0], args[1], args[2]);
+			Console.WriteLine("IDStore service at " + host.Description.Endpoints[0].Address + "; Ctrl+C stops it.");
 			Thread.Sleep(Timeout.Infinite);
 		}
 
