@@ -12,8 +12,14 @@ Public Class QueueTests
     Private ReadOnly m_sender As New SendEmailToQ()
 
     Public Sub New()
+        ' Receiving declares the queue on a fresh RabbitMQ server, where Purge would not find it.
         Using queue As New MessageQueue(QueueName)
-            queue.Purge()
+            Try
+                Do
+                    queue.Receive(TimeSpan.Zero)
+                Loop
+            Catch ex As MessageQueueException
+            End Try
         End Using
     End Sub
 
