@@ -109,13 +109,13 @@ namespace NetworkAdapters
             {
 
                 NetworkInterface[] NetworkInterfaces = NetworkInterface.GetAllNetworkInterfaces();
+                int counter = 0;
 
                 if (NetworkInterfaces.Length > 0)
                 {
-                    int counter = 0;
 
                     // Sized for every interface, but counter packs only the IPv4 ones at the
-                    // front, so any trailing slots stay at their default values.
+                    // front, and the trailing slots are cut off below.
                     NetworkAdapterList = new NetworkAdapter[NetworkInterfaces.Length];
 
                     foreach (NetworkInterface W32NIC in NetworkInterfaces)
@@ -172,18 +172,19 @@ namespace NetworkAdapters
 
                     }
 
+                    Array.Resize(ref NetworkAdapterList, counter);
                 }
 
-                // This is the count of all interfaces, including ones skipped for lacking IPv4.
-                // Slots from the number filled up to this count keep null strings and false.
-                return NetworkInterfaces.Length;
+                // This is the count of the entries filled, leaving out the interfaces skipped for
+                // lacking IPv4.
+                return counter;
 
             }catch(Exception)
             {
-                
+                NetworkAdapterList = null;
             }
 
-            // Any exception is reported as 0, the same as having no adapters.
+            // Any exception is reported as 0 and leaves GetItem no entries to read.
             return 0;
         }
     }
