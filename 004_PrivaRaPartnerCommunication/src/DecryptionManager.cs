@@ -1,5 +1,6 @@
 using System;
 using System.IO;
+using System.Runtime.Serialization;
 using System.Runtime.Serialization.Formatters.Binary;
 using System.Security.Cryptography;
 
@@ -44,6 +45,7 @@ namespace PrivaRa.PartnerCommunication
 			using (MemoryStream ms = new MemoryStream(Convert.FromBase64String(field_response)))
 			{
 				BinaryFormatter bf = new BinaryFormatter();
+				bf.Binder = new FieldResponseBinder();
 				RSAItem = (RSABlock)bf.Deserialize(ms);
 			}
 
@@ -51,6 +53,7 @@ namespace PrivaRa.PartnerCommunication
 			using (MemoryStream ms = new MemoryStream(Convert.FromBase64String(DecryptRSABlock(RSAItem, private_key))))
 			{
 				BinaryFormatter bf = new BinaryFormatter();
+				bf.Binder = new FieldResponseBinder();
 				fields_response = (XMLResponse)bf.Deserialize(ms);
 			}
 
@@ -109,6 +112,25 @@ namespace PrivaRa.PartnerCommunication
 				}
 			}
 			return decrypted_string;
+		}
+
+		/// <summary>
+		/// Lets a field response packet, which comes from the network, make only the two types that it is built of.
+		/// </summary>
+		private class FieldResponseBinder : SerializationBinder
+		{
+			public override Type BindToType(string assemblyName, string typeName)
+			{
+				if (typeName == typeof(RSABlock).FullName)
+				{
+					return typeof(RSABlock);
+				}
+				if (typeName == typeof(XMLResponse).FullName)
+				{
+					return typeof(XMLResponse);
+				}
+				throw new SerializationException("A field response packet cannot hold " + typeName + ".");
+			}
 		}
 	}
 }

@@ -255,7 +255,8 @@ namespace PrivaRa.PartnerCommunication {
 							Username = Username,
 							Password = Password,
 							InitialDataVersion = initialVersion,
-							LatestDataVersion = dataVersion
+							LatestDataVersion = dataVersion,
+							GetDeletedRecords = true
 						}, license.PrivateKey);
 
 						GetXMLForPartnerRes next_result = client.GetDeltasForPartner(new GetDeltasForPartnerReq
@@ -442,6 +443,9 @@ namespace PrivaRa.PartnerCommunication {
 										case "PartnerPersonField":
 											XElement element = (XElement)XNode.ReadFrom(reader);
 											person_fields.Add(element);
+											break;
+										default:
+											reader.Read();
 											break;
 									}
 								}

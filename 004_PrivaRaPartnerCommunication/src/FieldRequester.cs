@@ -11,7 +11,7 @@ namespace PrivaRa.PartnerCommunication {
 	/// </summary>
 	[ClassInterface(ClassInterfaceType.None)]
 	[Guid("ce7ed7bd-e6b1-4c61-9da3-9041eae05b3d")]
-	[ComSourceInterfaces(typeof(IFieldRequester))]
+	[ComDefaultInterface(typeof(IFieldRequester))]
 	public class FieldRequester : IFieldRequester 
 	{
 		/// <summary>

@@ -8,6 +8,7 @@ namespace PrivaRa.PartnerCommunication
     {
         IFieldService _proxy;
         IClientChannel _channel;
+        ChannelFactory<IFieldService> _channel_factory;
         string _service_uri;
 
         public PartnerFieldClient(string ServiceURI)
@@ -136,6 +137,12 @@ namespace PrivaRa.PartnerCommunication
             _proxy = channelFactory.CreateChannel(); 
 
             _channel = (IClientChannel)_proxy;
+            // The channel made before, and so its factory, is closed or aborted by now.
+            if (_channel_factory != null)
+            {
+                _channel_factory.Abort();
+            }
+            _channel_factory = channelFactory;
         }
 
         void _Tidy_Up()

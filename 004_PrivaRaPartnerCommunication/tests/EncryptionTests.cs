@@ -1,5 +1,6 @@
 using System;
 using System.IO;
+using System.Runtime.Serialization;
 using System.Runtime.Serialization.Formatters.Binary;
 using System.Security.Cryptography;
 using PrivaRa.PartnerCommunication;
@@ -40,6 +41,15 @@ namespace PrivaRaPartnerCommunication.Tests
 			Assert.Equal(xml, DecryptionManager.DecryptFieldResponse(response, _key.ToXmlString(true)));
 			string wrong_key = new RSACryptoServiceProvider(2048).ToXmlString(true);
 			Assert.ThrowsAny<CryptographicException>(() => DecryptionManager.DecryptFieldResponse(response, wrong_key));
+		}
+
+		[Fact]
+		public void DecryptFieldResponseRefusesAPacketThatHoldsNoResponse()
+		{
+			// A request in place of the response: the request is not made, so no cast can fail.
+			string request = EncryptionManager.EncryptObject(new FieldRequest { PartnerKey = "partner" }, _key.ToXmlString(false));
+
+			Assert.Throws<SerializationException>(() => DecryptionManager.DecryptFieldResponse(request, _key.ToXmlString(true)));
 		}
 	}
 }
