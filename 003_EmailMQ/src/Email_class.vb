@@ -150,18 +150,21 @@ Public Class SendEmailToQ
 
     Public Function SendToQ(ByVal msglbl As String, ByVal email_data As Email) As Boolean
 
+        Dim q As MessageQueue = Nothing
         Try
-            Dim q As New MessageQueue(m_qname)
+            q = New MessageQueue(m_qname)
             q.Send(email_data, msglbl)
-            q.Close()
             Return True
         Catch
+        Finally
+            If q IsNot Nothing Then q.Close()
         End Try
         Return False
 
     End Function
 
     Public Function SendToQ(ByVal msglbl As String, ByVal email_data As Email, ByRef attachfile() As Byte) As Boolean
+        Dim q As MessageQueue = Nothing
         Try
             If attachfile IsNot Nothing Then
                 If attachfile.Length < 4000000 Then
@@ -169,17 +172,19 @@ Public Class SendEmailToQ
                     email_data.Attch = base64_data
                 End If
             End If
-            Dim q As New MessageQueue(m_qname)
+            q = New MessageQueue(m_qname)
             q.Send(email_data, msglbl)
-            q.Close()
             Return True
         Catch
+        Finally
+            If q IsNot Nothing Then q.Close()
         End Try
         Return False
 
     End Function
 
     Public Function SendAttchInBinary(ByVal msglbl As String, ByVal email_data As Email, ByRef attachfile() As Byte) As Boolean
+        Dim q As MessageQueue = Nothing
         Try
             If attachfile IsNot Nothing Then
                 If attachfile.Length < 4000000 Then
@@ -187,11 +192,12 @@ Public Class SendEmailToQ
                     email_data.Attch = base64_data
                 End If
             End If
-            Dim q As New MessageQueue(m_qname)
+            q = New MessageQueue(m_qname)
             q.Send(email_data, msglbl)
-            q.Close()
             Return True
         Catch
+        Finally
+            If q IsNot Nothing Then q.Close()
         End Try
         Return False
     End Function
@@ -242,19 +248,19 @@ Public Class SendEmailToQ
             emessage.From = New MailAddress(senderaddress)
             Dim arr_email() As String
             'allow multiple TO email separated by ';'
-            arr_email = Split(email.ToAddr, ";")
+            arr_email = email.ToAddr.Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries)
             Dim i As Integer
             For i = 0 To UBound(arr_email)
                 emessage.To.Add(arr_email(i))
             Next
             If Len(email.BCC) > 0 Then
-                arr_email = Split(email.BCC, ";")
+                arr_email = email.BCC.Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries)
                 For i = 0 To UBound(arr_email)
                     emessage.Bcc.Add(arr_email(i))
                 Next
             End If
             If Len(email.CC) > 0 Then
-                arr_email = Split(email.CC, ";")
+                arr_email = email.CC.Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries)
                 For i = 0 To UBound(arr_email)
                     emessage.CC.Add(arr_email(i))
                 Next
@@ -262,7 +268,10 @@ Public Class SendEmailToQ
 
             emessage.Subject = email.Subj
             emessage.IsBodyHtml = False
-            emessage.Body = email.Msg & vbCrLf & email.Attch
+            emessage.Body = email.Msg
+            If Len(email.Attch) > 0 Then
+                emessage.Attachments.Add(New Attachment(New MemoryStream(Convert.FromBase64String(email.Attch)), email.file))
+            End If
             emessage.Priority = CInt(email.P)
             emessage.IsBodyHtml = email.IsHtml
             smtp.Send(emessage)
@@ -311,19 +320,19 @@ Public Class SendEmailToQ
             emessage.From = New MailAddress(senderaddress)
             Dim arr_email() As String
             'allow multiple TO email separated by ';'
-            arr_email = Split(email.ToAddr, ";")
+            arr_email = email.ToAddr.Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries)
             Dim i As Integer
             For i = 0 To UBound(arr_email)
                 emessage.To.Add(arr_email(i))
             Next
             If Len(email.BCC) > 0 Then
-                arr_email = Split(email.BCC, ";")
+                arr_email = email.BCC.Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries)
                 For i = 0 To UBound(arr_email)
                     emessage.Bcc.Add(arr_email(i))
                 Next
             End If
             If Len(email.CC) > 0 Then
-                arr_email = Split(email.CC, ";")
+                arr_email = email.CC.Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries)
                 For i = 0 To UBound(arr_email)
                     emessage.CC.Add(arr_email(i))
                 Next
@@ -331,7 +340,12 @@ Public Class SendEmailToQ
 
             emessage.Subject = email.Subj
             emessage.IsBodyHtml = False
-            emessage.Body = email.Msg & vbCrLf & email.Attch
+            emessage.Body = email.Msg
+            If Len(email.Attch) > 0 Then
+                emessage.Attachments.Add(New Attachment(New MemoryStream(Convert.FromBase64String(email.Attch)), email.file))
+            End If
+            emessage.Priority = CInt(email.P)
+            emessage.IsBodyHtml = email.IsHtml
             smtp.Send(emessage)
             Return "Email sent successfully"
         Catch ex As Exception

@@ -1,7 +1,9 @@
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
+Imports System.Text
 Imports EmailMQ
+Imports MimeKit
 Imports netDumbster.smtp
 Imports Xunit
 
@@ -14,9 +16,38 @@ Public Class MailTests
         email.BCC = "four@example.org;five@example.org"
         email.Subj = "Report"
         email.Msg = "See below."
-        email.Attch = "QUJD"
         email.P = "2"
+        email.IsHtml = True
         Return email
+    End Function
+
+    ' Takes one mail on the listener's port, as an SMTP server does, and reads it: netDumbster
+    ' fails on the attachments that Mono's SmtpClient sends.
+    Private Shared Function ReceiveMail(listener As TcpListener) As Task(Of MimeMessage)
+        Return Task.Run(
+            Function()
+                Using client As TcpClient = listener.AcceptTcpClient(), stream As NetworkStream = client.GetStream()
+                    Dim reader As New StreamReader(stream, Encoding.ASCII)
+                    Dim writer As New StreamWriter(stream, Encoding.ASCII) With {.AutoFlush = True, .NewLine = vbCrLf}
+                    Dim data As New StringBuilder()
+                    writer.WriteLine("220 localhost")
+                    Do
+                        Dim line As String = reader.ReadLine()
+                        If line.StartsWith("DATA") Then
+                            writer.WriteLine("354 go on")
+                            line = reader.ReadLine()
+                            While line <> "."
+                                data.Append(line).Append(vbCrLf)
+                                line = reader.ReadLine()
+                            End While
+                        ElseIf line.StartsWith("QUIT") Then
+                            writer.WriteLine("221 bye")
+                            Return MimeMessage.Load(New MemoryStream(Encoding.ASCII.GetBytes(data.ToString())))
+                        End If
+                        writer.WriteLine("250 ok")
+                    Loop
+                End Using
+            End Function)
     End Function
 
     Private Shared Function Recipients(message As SmtpMessage) As String()
@@ -32,8 +63,7 @@ Public Class MailTests
             Dim message As SmtpMessage = server.ReceivedEmail.Single()
             Assert.Equal({"five@example.org", "four@example.org", "one@example.org", "three@example.org", "two@example.org"}, Recipients(message))
             Assert.Equal("Report", message.Subject)
-            ' Msg & CRLF & Attch; the server gives each line break back as LF.
-            Assert.Equal("See below." & vbLf & "QUJD", message.MessageParts(0).BodyData)
+            Assert.Equal("See below.", message.MessageParts(0).BodyData)
             Assert.Equal("1", message.XPriority)
         End Using
     End Sub
@@ -47,7 +77,35 @@ Public Class MailTests
             Assert.Equal("Email sent successfully", sender.SendMail("from@example.org", Mail()))
             Dim message As SmtpMessage = server.ReceivedEmail.Single()
             Assert.Equal(5, Recipients(message).Length)
-            Assert.Equal("See below." & vbLf & "QUJD", message.MessageParts(0).BodyData)
+            Assert.Equal("See below.", message.MessageParts(0).BodyData)
+            Assert.Contains("Content-Type: text/html", message.Data)
+            Assert.Equal("1", message.XPriority)
+        End Using
+    End Sub
+
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub AttchGoesAsTheAttachmentThatFileNames(test As Boolean)
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Dim port As String = CStr(CType(listener.LocalEndpoint, IPEndPoint).Port)
+        Dim received As Task(Of MimeMessage) = ReceiveMail(listener)
+        Dim email As Email = Mail()
+        email.Attch = "QUJD"
+        email.file = "report.txt"
+        Dim sender As New SendEmailToQ()
+        sender.InitMailServer("localhost", port, "0", "", "", "")
+
+        Assert.Equal("Email sent successfully", If(test, sender.SendTestMail("localhost", port, "0", "", "", "", "from@example.org", email), sender.SendMail("from@example.org", email)))
+        Dim message As MimeMessage = received.Result
+        listener.Stop()
+        Assert.Equal("See below.", message.HtmlBody.TrimEnd())
+        Dim attachment As MimePart = CType(message.Attachments.Single(), MimePart)
+        Assert.Equal("report.txt", attachment.FileName)
+        Using content As New MemoryStream()
+            attachment.Content.DecodeTo(content)
+            Assert.Equal("ABC", Encoding.ASCII.GetString(content.ToArray()))
         End Using
     End Sub
 

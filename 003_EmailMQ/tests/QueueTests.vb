@@ -13,10 +13,11 @@ Public Class QueueTests
 
     Public Sub New()
         ' Receiving declares the queue on a fresh RabbitMQ server, where Purge would not find it.
+        ' With no wait, Receive misses the messages that earlier runs left there.
         Using queue As New MessageQueue(QueueName)
             Try
                 Do
-                    queue.Receive(TimeSpan.Zero)
+                    queue.Receive(TimeSpan.FromMilliseconds(200))
                 Loop
             Catch ex As MessageQueueException
             End Try
