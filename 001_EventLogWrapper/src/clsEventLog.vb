@@ -24,8 +24,9 @@ Public Class clsEventLog
     End Sub
 
     Private Sub m_EventLog_EntryWritten(sender As Object, e As System.Diagnostics.EntryWrittenEventArgs) Handles m_EventLog.EntryWritten
-        ' InstanceId is a Long, so CInt throws for values outside the Integer range.
-        RaiseEvent CMAXEventLog(e.Entry.Source, CInt(e.Entry.InstanceId), e.Entry.Message, e.Entry.TimeGenerated.ToString, e.Entry.CategoryNumber)
+        ' InstanceId is a Long holding 32 bits. They are passed on as they stand, so an id with the
+        ' high severity bits set comes out negative instead of overflowing CInt.
+        RaiseEvent CMAXEventLog(e.Entry.Source, CInt(e.Entry.InstanceId << 32 >> 32), e.Entry.Message, e.Entry.TimeGenerated.ToString, e.Entry.CategoryNumber)
     End Sub
 
     Public Function LogEvents() As Boolean Implements clsEventLogMethods.LogEvents
@@ -33,6 +34,8 @@ Public Class clsEventLog
         Dim strSql As String = ""
         Dim strVals As String = ""
         Dim rcdcnt As Integer = 0
+        Dim rcdtotal As Integer = 0
+        Dim sqlTrans As SqlTransaction = Nothing
         Dim strEvent As String = ""
         Dim strTimeE As String = ""
         Dim sqlParams As New List(Of SqlParameter)
@@ -41,6 +44,8 @@ Public Class clsEventLog
 
             If m_EventLog.Entries.Count > 0 Then
                 m_sqlCnn.Open()
+                ' Every batch is kept or none: a failed one leaves no rows to insert again.
+                sqlTrans = m_sqlCnn.BeginTransaction()
                 strSql = "INSERT INTO log ([time],[object],action,[type],location,msgNo) VALUES "
                 strVals = ""
                 For Each evt As System.Diagnostics.EventLogEntry In m_EventLog.Entries
@@ -65,13 +70,14 @@ Public Class clsEventLog
                     sqlParams.Add(New SqlParameter("@l" & rcdcnt, System.Environment.MachineName))
                     sqlParams.Add(New SqlParameter("@m" & rcdcnt, evt.InstanceId))
                     rcdcnt += 1
+                    rcdtotal += 1
                     ' Each batch holds 50 rows of six parameters, which is 300 per command.
                     ' Resetting rcdcnt makes the parameter names restart at @t0 for the next
                     ' batch.
                     If rcdcnt >= 50 Then
                         ' This drops the trailing comma after the last row.
                         strVals = Left(strVals, Len(strVals) - 1)
-                        Dim sqlCmd2 As New SqlCommand(strSql & strVals, m_sqlCnn)
+                        Dim sqlCmd2 As New SqlCommand(strSql & strVals, m_sqlCnn, sqlTrans)
                         sqlCmd2.Parameters.AddRange(sqlParams.ToArray())
                         sqlCmd2.ExecuteNonQuery()
                         sqlCmd2.Dispose()
@@ -83,7 +89,7 @@ Public Class clsEventLog
                 ' This inserts the remainder of fewer than 50 rows.
                 If rcdcnt > 0 Then
                     strVals = Left(strVals, Len(strVals) - 1)
-                    Dim sqlCmd2 As New SqlCommand(strSql & strVals, m_sqlCnn)
+                    Dim sqlCmd2 As New SqlCommand(strSql & strVals, m_sqlCnn, sqlTrans)
                     sqlCmd2.Parameters.AddRange(sqlParams.ToArray())
                     sqlCmd2.ExecuteNonQuery()
                     sqlCmd2.Dispose()
@@ -93,7 +99,11 @@ Public Class clsEventLog
                 End If
             End If
             ' This is reached only if every insert succeeded. An empty log is cleared too. Any
-            ' exception skips it, keeps the log and returns False.
+            ' exception skips it, keeps the log and returns False. So does an entry written
+            ' since the log was read: the rows are not committed, and the next call stores them
+            ' with it.
+            If m_EventLog.Entries.Count > rcdtotal Then Return False
+            If sqlTrans IsNot Nothing Then sqlTrans.Commit()
             m_EventLog.Clear()
             Return True
         Catch

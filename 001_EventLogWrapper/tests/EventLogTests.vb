@@ -42,6 +42,23 @@ Public Class EventLogTests
         Return New EventLog("CMAX").Entries.Count
     End Function
 
+    ' Called by a trigger on table log: the first time, it writes an entry to CMAX, as another
+    ' program may while LogEvents is inserting.
+    <SqliteFunction(Name:="write_cmax", Arguments:=0, FuncType:=FunctionType.Scalar)>
+    Public Class WriteCMAX
+        Inherits SqliteFunction
+
+        Public Shared Written As Boolean
+
+        Public Overrides Function Invoke(args As Object()) As Object
+            If Not Written Then
+                Written = True
+                EventLog.WriteEntry("Console", "meanwhile", EventLogEntryType.Information, 2, 205)
+            End If
+            Return Nothing
+        End Function
+    End Class
+
     <Fact>
     Public Sub LogEventsMovesTheEntriesIntoTheLogTableWithTheirCategoryNames()
         CreateLogTable()
@@ -73,6 +90,22 @@ Public Class EventLogTests
 
         Dim ids As IEnumerable(Of Long) = Query("SELECT msgNo FROM log ORDER BY rowid").Select(Function(r) CLng(r(0)))
         Assert.Equal(Enumerable.Range(0, 120).Select(Function(id) CLng(id)), ids)
+        Assert.Equal(0, EntryCount())
+    End Sub
+
+    <Fact>
+    Public Sub LogEventsKeepsTheLogWhenAnEntryIsWrittenWhileItInserts()
+        CreateLogTable()
+        SqliteFunction.RegisterFunction(GetType(WriteCMAX))
+        Query("CREATE TRIGGER meanwhile AFTER INSERT ON log BEGIN SELECT write_cmax(); END")
+        Dim log As New clsEventLog()
+        EventLog.WriteEntry("Console", "first", EventLogEntryType.Information, 1, 204)
+
+        Assert.False(log.LogEvents())
+        Assert.Equal(2, EntryCount())
+        Assert.Empty(Query("SELECT * FROM log"))
+        Assert.True(log.LogEvents())
+        Assert.Equal({"first", "meanwhile"}, Query("SELECT action FROM log ORDER BY rowid").Select(Function(r) r(0)))
         Assert.Equal(0, EntryCount())
     End Sub
 
@@ -110,6 +143,12 @@ Public Class EventLogTests
         Assert.True(fired.Wait(TimeSpan.FromSeconds(10)))
         Dim entry As EventLogEntry = New EventLog("CMAX").Entries(0)
         Assert.Equal({"Console", 42, "watched", entry.TimeGenerated.ToString(), 223}, fields)
+
+        ' An id with the high severity bits set comes as the same 32 bits.
+        fired.Reset()
+        EventLog.WriteEvent("Console", New EventInstance(&HC0000001L, 223), "severe")
+        Assert.True(fired.Wait(TimeSpan.FromSeconds(10)))
+        Assert.Equal({"Console", &HC0000001, "severe"}, fields.Take(3))
     End Sub
 
 End Class

@@ -33,6 +33,10 @@ Namespace Global.System.Data.SqlClient
             Connection.Close()
         End Sub
 
+        Public Function BeginTransaction() As SqlTransaction
+            Return New SqlTransaction(Connection.BeginTransaction())
+        End Function
+
         Public Shared Sub ClearAllPools()
             SqliteConnection.ClearAllPools()
         End Sub
@@ -46,8 +50,8 @@ Namespace Global.System.Data.SqlClient
 
         Public ReadOnly Property Parameters As New List(Of SqlParameter)
 
-        Public Sub New(cmdText As String, connection As SqlConnection)
-            m_command = New SqliteCommand(cmdText, connection.Connection)
+        Public Sub New(cmdText As String, connection As SqlConnection, transaction As SqlTransaction)
+            m_command = New SqliteCommand(cmdText, connection.Connection, transaction.Transaction)
         End Sub
 
         Public Function ExecuteNonQuery() As Integer
@@ -59,6 +63,23 @@ Namespace Global.System.Data.SqlClient
 
         Public Sub Dispose() Implements IDisposable.Dispose
             m_command.Dispose()
+        End Sub
+
+    End Class
+
+    ''' <summary>
+    ''' Closing the connection before Commit rolls the transaction back.
+    ''' </summary>
+    Public Class SqlTransaction
+
+        Friend ReadOnly Transaction As SqliteTransaction
+
+        Friend Sub New(transaction As SqliteTransaction)
+            Me.Transaction = transaction
+        End Sub
+
+        Public Sub Commit()
+            Transaction.Commit()
         End Sub
 
     End Class
