@@ -332,9 +332,7 @@ namespace PrivaRa.PartnerCommunication {
 				{
 					root.Add(new XElement("RemovedPersonIDs"));
 				}
-				var xdoc = new XDocument(root);
-				string v5version = xdoc.ToString(SaveOptions.DisableFormatting);
-				return v5version;
+				return new XDocument(root).ToString(SaveOptions.DisableFormatting);
 			}
 			catch (Exception ex)
 			{
@@ -461,9 +459,7 @@ namespace PrivaRa.PartnerCommunication {
 				root.Add(more_data);
 				root.Add(person_fields);
 
-				XDocument xdoc = new XDocument(root);
-				string v5version = xdoc.ToString(SaveOptions.DisableFormatting);
-				return v5version;
+				return new XDocument(root).ToString(SaveOptions.DisableFormatting);
 			}
 			catch (Exception ex)
 			{

@@ -13,13 +13,13 @@ namespace PrivaRa.PartnerCommunication
 
         public PartnerFieldClient(string ServiceURI)
         {
-            string _tmp = ServiceURI;
-            if (_tmp.EndsWith("/"))
+            string uri = ServiceURI;
+            if (uri.EndsWith("/"))
             {
-                _tmp = _tmp.TrimEnd('/');
-                _tmp = _tmp.Trim();
+                uri = uri.TrimEnd('/');
+                uri = uri.Trim();
             }
-            _service_uri = _tmp + "/PartnerFieldService";
+            _service_uri = uri + "/PartnerFieldService";
             _Setup_Channel();
         }
 
@@ -124,9 +124,9 @@ namespace PrivaRa.PartnerCommunication
         {
             EndpointAddress endpoint = new EndpointAddress(_service_uri);
             NetTcpBinding binding = new NetTcpBinding(SecurityMode.None);
-            binding.MaxBufferPoolSize = 2147483647;
-            binding.MaxReceivedMessageSize = 2147483647;
-            binding.MaxBufferSize = 2147483647;
+            binding.MaxBufferPoolSize = int.MaxValue;
+            binding.MaxReceivedMessageSize = int.MaxValue;
+            binding.MaxBufferSize = int.MaxValue;
             binding.ReaderQuotas.MaxStringContentLength = 2147483646;
             binding.ReaderQuotas.MaxDepth = 32;
             binding.ReaderQuotas.MaxArrayLength = 2147483646;
@@ -212,8 +212,7 @@ namespace PrivaRa.PartnerCommunication
             foreach (OperationDescription op in endpoint.Contract.Operations)
             {
                 DataContractSerializerOperationBehavior dataContractBehavior =
-                op.Behaviors.Find<DataContractSerializerOperationBehavior>()
-                    as DataContractSerializerOperationBehavior;
+                op.Behaviors.Find<DataContractSerializerOperationBehavior>();
                 // Mono's operations carry no such behaviour.
                 if (dataContractBehavior != null)
                     dataContractBehavior.MaxItemsInObjectGraph = int.MaxValue;
