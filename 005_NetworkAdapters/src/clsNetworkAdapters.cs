@@ -118,25 +118,25 @@ namespace NetworkAdapters
                     // front, and the trailing slots are cut off below.
                     NetworkAdapterList = new NetworkAdapter[NetworkInterfaces.Length];
 
-                    foreach (NetworkInterface W32NIC in NetworkInterfaces)
+                    foreach (NetworkInterface NIC in NetworkInterfaces)
                     {
 
-                        if (W32NIC.Supports(NetworkInterfaceComponent.IPv4))
+                        if (NIC.Supports(NetworkInterfaceComponent.IPv4))
                         {
 
-                            IPInterfaceProperties WMI_IP_Properties = W32NIC.GetIPProperties();
-                            IPv4InterfaceProperties WMI_IPv4_Properties = WMI_IP_Properties.GetIPv4Properties();
+                            IPInterfaceProperties IP_Properties = NIC.GetIPProperties();
+                            IPv4InterfaceProperties IPv4_Properties = IP_Properties.GetIPv4Properties();
                             // Can be null even when IPv4 is supported; such an adapter is skipped
                             // and takes no slot.
-                            if (WMI_IPv4_Properties != null)
+                            if (IPv4_Properties != null)
                             {
 
-                                NetworkAdapterList[counter].name = W32NIC.Name;
-                                NetworkAdapterList[counter].desc = W32NIC.Description;
+                                NetworkAdapterList[counter].name = NIC.Name;
+                                NetworkAdapterList[counter].desc = NIC.Description;
 
-                                NetworkAdapterList[counter].isDHCPEnabled = WMI_IPv4_Properties.IsDhcpEnabled;
+                                NetworkAdapterList[counter].isDHCPEnabled = IPv4_Properties.IsDhcpEnabled;
 
-                                foreach (UnicastIPAddressInformation ip4 in WMI_IP_Properties.UnicastAddresses)
+                                foreach (UnicastIPAddressInformation ip4 in IP_Properties.UnicastAddresses)
                                 {
 
                                     if (ip4.Address.AddressFamily == System.Net.Sockets.AddressFamily.InterNetwork)
@@ -146,7 +146,7 @@ namespace NetworkAdapters
                                         NetworkAdapterList[counter].subnetmask = ip4.IPv4Mask.ToString();
 
 
-                                        foreach (GatewayIPAddressInformation gateway in WMI_IP_Properties.GatewayAddresses)
+                                        foreach (GatewayIPAddressInformation gateway in IP_Properties.GatewayAddresses)
                                         {
                                             if (gateway.Address.AddressFamily == System.Net.Sockets.AddressFamily.InterNetwork)
                                             {
