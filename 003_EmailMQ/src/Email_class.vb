@@ -113,7 +113,7 @@ Public Class SendEmailToQ
     End Sub
     Public Function StartALNERIXMailService(wait As Boolean, delay As Integer) As String
 
-        Dim x As ServiceController = Nothing
+        Dim service As ServiceController = Nothing
 
         Try
             Dim args(5) As String
@@ -123,27 +123,27 @@ Public Class SendEmailToQ
             args(3) = m_user
             args(4) = m_password
             args(5) = m_domain
-            x = New ServiceController("ALNERIXMailService")
+            service = New ServiceController("ALNERIXMailService")
 
-            If x.Status = ServiceControllerStatus.Running Then
-                x.Stop()
-                x.WaitForStatus(ServiceControllerStatus.Stopped, New TimeSpan(0, 0, 10)) 'wait 10 seconds
+            If service.Status = ServiceControllerStatus.Running Then
+                service.Stop()
+                service.WaitForStatus(ServiceControllerStatus.Stopped, New TimeSpan(0, 0, 10)) 'wait 10 seconds
             End If
-            x.Start(args)
+            service.Start(args)
             If wait Then
                 If delay > 0 Then
-                    x.WaitForStatus(ServiceControllerStatus.Running, New TimeSpan(0, 0, delay))
+                    service.WaitForStatus(ServiceControllerStatus.Running, New TimeSpan(0, 0, delay))
                 Else
-                    x.WaitForStatus(ServiceControllerStatus.Running)
+                    service.WaitForStatus(ServiceControllerStatus.Running)
                 End If
             End If
             Return "started"
         Catch ex As Exception
             Return ex.ToString
         Finally
-            If x IsNot Nothing Then
-                x.Dispose()
-                x = Nothing
+            If service IsNot Nothing Then
+                service.Dispose()
+                service = Nothing
             End If
         End Try
     End Function
@@ -168,8 +168,7 @@ Public Class SendEmailToQ
         Try
             If attachfile IsNot Nothing Then
                 If attachfile.Length < 4000000 Then
-                    Dim base64_data As String = Convert.ToBase64String(attachfile)
-                    email_data.Attch = base64_data
+                    email_data.Attch = Convert.ToBase64String(attachfile)
                 End If
             End If
             q = New MessageQueue(m_qname)
@@ -188,8 +187,7 @@ Public Class SendEmailToQ
         Try
             If attachfile IsNot Nothing Then
                 If attachfile.Length < 4000000 Then
-                    Dim base64_data As String = Convert.ToBase64String(attachfile)
-                    email_data.Attch = base64_data
+                    email_data.Attch = Convert.ToBase64String(attachfile)
                 End If
             End If
             q = New MessageQueue(m_qname)
