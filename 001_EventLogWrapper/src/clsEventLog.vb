@@ -77,10 +77,10 @@ Public Class clsEventLog
                     If rcdcnt >= 50 Then
                         ' This drops the trailing comma after the last row.
                         strVals = Left(strVals, Len(strVals) - 1)
-                        Dim sqlCmd2 As New SqlCommand(strSql & strVals, m_sqlCnn, sqlTrans)
-                        sqlCmd2.Parameters.AddRange(sqlParams.ToArray())
-                        sqlCmd2.ExecuteNonQuery()
-                        sqlCmd2.Dispose()
+                        Dim sqlCmd As New SqlCommand(strSql & strVals, m_sqlCnn, sqlTrans)
+                        sqlCmd.Parameters.AddRange(sqlParams.ToArray())
+                        sqlCmd.ExecuteNonQuery()
+                        sqlCmd.Dispose()
                         rcdcnt = 0
                         strVals = ""
                         sqlParams.Clear()
@@ -89,10 +89,10 @@ Public Class clsEventLog
                 ' This inserts the remainder of fewer than 50 rows.
                 If rcdcnt > 0 Then
                     strVals = Left(strVals, Len(strVals) - 1)
-                    Dim sqlCmd2 As New SqlCommand(strSql & strVals, m_sqlCnn, sqlTrans)
-                    sqlCmd2.Parameters.AddRange(sqlParams.ToArray())
-                    sqlCmd2.ExecuteNonQuery()
-                    sqlCmd2.Dispose()
+                    Dim sqlCmd As New SqlCommand(strSql & strVals, m_sqlCnn, sqlTrans)
+                    sqlCmd.Parameters.AddRange(sqlParams.ToArray())
+                    sqlCmd.ExecuteNonQuery()
+                    sqlCmd.Dispose()
                     rcdcnt = 0
                     strVals = ""
                     sqlParams.Clear()
