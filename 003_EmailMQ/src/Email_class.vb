@@ -265,7 +265,6 @@ Public Class SendEmailToQ
             End If
 
             emessage.Subject = email.Subj
-            emessage.IsBodyHtml = False
             emessage.Body = email.Msg
             If Len(email.Attch) > 0 Then
                 emessage.Attachments.Add(New Attachment(New MemoryStream(Convert.FromBase64String(email.Attch)), email.file))
@@ -337,7 +336,6 @@ Public Class SendEmailToQ
             End If
 
             emessage.Subject = email.Subj
-            emessage.IsBodyHtml = False
             emessage.Body = email.Msg
             If Len(email.Attch) > 0 Then
                 emessage.Attachments.Add(New Attachment(New MemoryStream(Convert.FromBase64String(email.Attch)), email.file))
